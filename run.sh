@@ -3,7 +3,7 @@
 # ./run.sh example: the same set-up, then runs the example.
 set -euo pipefail
 cd "$(dirname "$0")"
-if ! command -v mono xvfb-run xauth mariadbd >/dev/null || [ ! -d /usr/lib/mono/4.5 ]; then
+if ! dpkg -s mono-devel xvfb xauth mariadb-server >/dev/null 2>&1; then
   apt-get update -qq
   DEBIAN_FRONTEND=noninteractive apt-get install -y -qq mono-devel xvfb xauth mariadb-server >/dev/null
 fi
@@ -17,7 +17,8 @@ mariadb -e "CREATE USER IF NOT EXISTS 'tcma'@'%' IDENTIFIED BY 'tcma'; GRANT ALL
 case "${1:-test}" in
   test)
     dotnet build tests/Tests.vbproj -nologo -v q
-    xvfb-run -a mono "${NUGET_PACKAGES:-$HOME/.nuget/packages}/xunit.runner.console/2.9.3/tools/net472/xunit.console.exe" tests/bin/Debug/net48/Tests.dll -parallel none ;;
+    packages=$(dotnet nuget locals global-packages -l | sed 's/^global-packages: //')
+    xvfb-run -a mono "$packages/xunit.runner.console/2.9.3/tools/net472/xunit.console.exe" tests/bin/Debug/net48/Tests.dll -parallel none ;;
   example)
     dotnet build example/Example.vbproj -nologo -v q
     mono example/bin/Debug/net48/Example.exe ;;

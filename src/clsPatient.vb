@@ -750,6 +750,7 @@ Public Class clsPatient
     Public Function deleteRelatePatContact(ByVal psPatID As String, ByVal psPatContactID As String) As Boolean
         Try
             dbPat.bExNonQuery(clsSQL.deleteContact(psPatID, psPatContactID), True, "", "tcma")
+            Return True
         Catch ex As Exception
             clsErrorLog.errLog(ex)
             Return False
@@ -1007,6 +1008,7 @@ Public Class clsPatient
                     Return False
                 End If
             End If
+            Return True
         Catch ex As Exception
             clsErrorLog.errLog(ex)
         End Try
@@ -1018,6 +1020,7 @@ Public Class clsPatient
                     Return False
                 End If
             End If
+            Return True
         Catch ex As Exception
             clsErrorLog.errLog(ex)
         End Try
