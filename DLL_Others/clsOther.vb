@@ -26,18 +26,16 @@ Public Class clsOther
         End Try
     End Sub
     'Deterministic: the key and IV come from psKey alone, so the same text gives the same Base64 text
-    Private Function getAES(ByVal psKey As String) As Aes
-        Dim oAES As Aes = Aes.Create
-        oAES.Key = SHA256.Create.ComputeHash(Encoding.UTF8.GetBytes(psKey))
-        oAES.IV = MD5.Create.ComputeHash(Encoding.UTF8.GetBytes(psKey))
-        Return oAES
+    Private Function aesTransform(ByVal bData() As Byte, ByVal psKey As String, ByVal pbEncrypt As Boolean) As Byte()
+        Using oAES As Aes = Aes.Create
+            oAES.Key = SHA256.Create.ComputeHash(Encoding.UTF8.GetBytes(psKey))
+            oAES.IV = MD5.Create.ComputeHash(Encoding.UTF8.GetBytes(psKey))
+            Return If(pbEncrypt, oAES.CreateEncryptor, oAES.CreateDecryptor).TransformFinalBlock(bData, 0, bData.Length)
+        End Using
     End Function
     Public Function AES_Encrypt(ByVal psText As String, ByVal psKey As String) As String
         Try
-            Dim bData() As Byte = Encoding.UTF8.GetBytes(psText)
-            Using oAES As Aes = getAES(psKey)
-                Return Convert.ToBase64String(oAES.CreateEncryptor.TransformFinalBlock(bData, 0, bData.Length))
-            End Using
+            Return Convert.ToBase64String(aesTransform(Encoding.UTF8.GetBytes(psText), psKey, True))
         Catch ex As Exception
             clsErrorLog.errLog(ex)
             Return ""
@@ -45,10 +43,7 @@ Public Class clsOther
     End Function
     Public Function AES_Decrypt(ByVal psText As String, ByVal psKey As String) As String
         Try
-            Dim bData() As Byte = Convert.FromBase64String(psText)
-            Using oAES As Aes = getAES(psKey)
-                Return Encoding.UTF8.GetString(oAES.CreateDecryptor.TransformFinalBlock(bData, 0, bData.Length))
-            End Using
+            Return Encoding.UTF8.GetString(aesTransform(Convert.FromBase64String(psText), psKey, False))
         Catch ex As Exception
             clsErrorLog.errLog(ex)
             Return ""
