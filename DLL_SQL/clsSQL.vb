@@ -96,7 +96,7 @@ Public Class clsSQL
     Public Function patInfo_insertBuilding(ByVal pdvBuilding As DataView, ByVal psStaff As String) As MySqlCommand
         Return insertRows("building", pdvBuilding, {"estate_id", "building_name"}, psStaff)
     End Function
-    'One INSERT of every row of the view, the staff member as creator
+    'One INSERT of every row of the view, the staff member as creator; nothing for an empty view
     Private Function insertRows(ByVal psTable As String, ByVal pdvRows As DataView, ByVal parrColumns() As String, ByVal psStaff As String) As MySqlCommand
         Dim oCmd As MySqlCommand = cmd("", "@staff", psStaff)
         Dim sRows As New List(Of String)
@@ -109,6 +109,7 @@ Public Class clsSQL
             sRows.Add("(" & sRow & "@staff, NOW())")
         Next
         oCmd.CommandText = "INSERT INTO " & psTable & " (" & String.Join(", ", parrColumns) & ", create_by, create_dt) VALUES " & String.Join(", ", sRows)
+        If sRows.Count = 0 Then oCmd.CommandText = "DO 0"
         Return oCmd
     End Function
 #End Region

@@ -233,6 +233,7 @@ Public Class PatientTests
     <Fact> Public Sub insertEstateAndBuilding_fromRows()
         Dim dtEstate As DataTable = oPat.getEstate.Table.Clone
         dtEstate.Rows.Add(Nothing, 1, "ZT Estate")
+        Assert.True(oPat.insertEstate(dtEstate.Clone.DefaultView, STAFF))
         Assert.True(oPat.insertEstate(dtEstate.DefaultView, STAFF))
         Dim dtBuilding As DataTable = oPat.getBuilding.Table.Clone
         dtBuilding.Rows.Add(Nothing, 1, "ZT Block")
