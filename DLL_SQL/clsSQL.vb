@@ -16,6 +16,8 @@ Public Class clsSQL
         Return cmd("SELECT * FROM setting WHERE setting_name = @name", "@name", psName)
     End Function
 #Region "Patient"
+    'The encrypted columns: names and document number, and their upper-case forms for searching
+    Private ReadOnly marrEncrypted() As String = {"pat_chi_name", "pat_chi_name_upper", "pat_eng_name", "pat_eng_name_upper", "pat_hkid", "pat_hkid_upper", "pat_hkid_plain"}
     Private Function patSelect() As String
         Return "SELECT p.pat_id, " & dec("p.pat_chi_name") & " AS pat_chi_name, " & dec("p.pat_eng_name") & " AS pat_eng_name, p.pat_sex, " & dec("p.pat_hkid") & " AS pat_hkid, '' AS pat_hkid_d, p.pat_tel_1, '' AS pat_tel_1_d, p.pat_tel_2, '' AS pat_tel_2_d, '' AS location_name, p.pat_email, p.pat_dob, p.pat_addr, p.pat_remark, p.pat_g6pd, p.pat_pg, p.pat_pg_time, p.pat_consult_count, p.pat_status, p.pat_pay_grp, p.pat_pay_grp AS payGrp_id, p.pat_ref, p.pat_ref_other, p.pat_disable, p.create_by, p.create_dt, p.update_by, p.update_dt" &
             " FROM patient p WHERE (@show_all OR p.pat_disable = 0)"
@@ -29,7 +31,7 @@ Public Class clsSQL
     'Old database: the names and document number are found by their per-character encrypted upper-case columns
     Public Function patInfo_getPatByFilter(ByVal psFilter As String, ByVal psEncryptKey As String, ByVal pbShowAll As Boolean) As MySqlCommand
         Dim sWhere As String = "p.pat_id LIKE @filter OR p.pat_tel_1 LIKE @filter OR p.pat_tel_2 LIKE @filter"
-        For Each sColumn As String In {"pat_chi_name", "pat_chi_name_upper", "pat_eng_name", "pat_eng_name_upper", "pat_hkid", "pat_hkid_upper", "pat_hkid_plain"}
+        For Each sColumn As String In marrEncrypted
             sWhere &= " OR " & dec("p." & sColumn) & " LIKE @filter"
         Next
         Return cmd(patSelect() & " AND (" & sWhere & ") ORDER BY p.pat_id", "@key", psEncryptKey, "@show_all", pbShowAll, "@filter", "%" & psFilter & "%")
@@ -41,7 +43,7 @@ Public Class clsSQL
     'With psEncryptKey (new database) the names and document number are encrypted here, and the reference and disable flag are saved
     Private Function patientSet(ByVal psEncryptKey As String) As String
         Dim sSet As String = ""
-        For Each sColumn As String In {"pat_chi_name", "pat_chi_name_upper", "pat_eng_name", "pat_eng_name_upper", "pat_hkid", "pat_hkid_upper", "pat_hkid_plain"}
+        For Each sColumn As String In marrEncrypted
             sSet &= sColumn & " = " & If(psEncryptKey Is Nothing, "@" & sColumn, "HEX(AES_ENCRYPT(@" & sColumn & ", @key))") & ", "
         Next
         sSet &= "pat_email = @pat_email, pat_sex = @pat_sex, pat_dob = NULLIF(@pat_dob, ''), pat_pay_grp = @pat_pay_grp, pat_tel_1 = @pat_tel_1, pat_tel_2 = @pat_tel_2, pat_addr = @pat_addr, pat_remark = @pat_remark, update_by = @staff, update_dt = NOW()"
