@@ -110,8 +110,7 @@ Public Class clsSQL
             Next
             sRows.Add("(" & sRow & "@staff, NOW())")
         Next
-        oCmd.CommandText = "INSERT INTO " & psTable & " (" & String.Join(", ", parrColumns) & ", create_by, create_dt) VALUES " & String.Join(", ", sRows)
-        If sRows.Count = 0 Then oCmd.CommandText = "DO 0"
+        oCmd.CommandText = If(sRows.Count = 0, "DO 0", "INSERT INTO " & psTable & " (" & String.Join(", ", parrColumns) & ", create_by, create_dt) VALUES " & String.Join(", ", sRows))
         Return oCmd
     End Function
 #End Region
