@@ -384,6 +384,8 @@ Public Class clsPatient
                     Return False
                 ElseIf CDate(psDate).Year = Now.Year And CDate(psDate).Month > Now.Month Then
                     Return False
+                ElseIf CDate(psDate).Year = Now.Year And CDate(psDate).Month = Now.Month And CDate(psDate).Day > Now.Day Then
+                    Return False
                 Else
                     Return True
                 End If
@@ -555,6 +557,7 @@ Public Class clsPatient
             End While
             Return sResult
         Catch ex As Exception
+            clsErrorLog.errLog(ex)
             Return ""
         End Try
     End Function
@@ -713,6 +716,7 @@ Public Class clsPatient
         Next
 
         Try
+            dvRecord = readPatContact(sPatID)
             If pdvContact.Count > 0 Then
                 If readPatContact(sPatID).Count = 0 Then
                     For iRow As Integer = 0 To pdvContact.Count - 1
@@ -732,7 +736,6 @@ Public Class clsPatient
                 End If
             End If
 
-            dvRecord = readPatContact(sPatID)
             'Remove relate patient's contact if required
             For ii As Integer = 0 To dvRecord.Count - 1
                 If pdvContact.Table.Select("patContact_pat_id = '" & dvRecord.Item(ii).Item("patContact_pat_id") & "'").Length = 0 Then
@@ -749,7 +752,7 @@ Public Class clsPatient
     End Function
     Public Function deleteRelatePatContact(ByVal psPatID As String, ByVal psPatContactID As String) As Boolean
         Try
-            dbPat.bExNonQuery(clsSQL.deleteContact(psPatID, psPatContactID), True, "", "tcma")
+            If Not dbPat.bExNonQuery(clsSQL.deleteContact(psPatID, psPatContactID), True, "", "tcma") Then Return False
             Return True
         Catch ex As Exception
             clsErrorLog.errLog(ex)
@@ -847,6 +850,8 @@ Public Class clsPatient
                     If Not processPatAllergy(pdvAllergy, psPat_no, ps_staff_name) Then
                         Return False
                     End If
+                Else
+                    dbPat.bExNonQuery(clsSQL.deleteAllergy(psPat_no), True, "", "tcma")
                 End If
             End If
 

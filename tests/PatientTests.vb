@@ -195,12 +195,16 @@ Public Class PatientTests
     <Fact> Public Sub saveOld_contactsMirroredAllergiesAndCounter()
         Assert.True(bSaveOld("ZT2", "Lee"))
         Dim lCounter As Long = CLng(New clsDB().sGetPrimaryKey("pat_id"))
-        Assert.True(bSaveOld("ZT1", "Chan", pdvContact:=dvContact("ZT2", "Father"), pdvAllergy:=dvAllergy("Herb A")))
+        Assert.True(bSaveOld("ZT1", "Chan", pdvContact:=dvContact("ZT2", "Father", "ZT3", "Spouse"), pdvAllergy:=dvAllergy("Herb A")))
         Assert.Equal(lCounter + 1, CLng(New clsDB().sGetPrimaryKey("pat_id")))
         Assert.NotEqual("陳大文", oPat.readPatData("ZT1", KEY)(0)("pat_chi_name"))
         Assert.Equal("父親", oPat.readPatContact("ZT1")(0)("rel_name_tc"))
         Dim drMirror As DataRowView = oPat.readPatContact("ZT2")(0)
         Assert.Equal({"ZT1", "陳大文", "91234567"}, {drMirror("patContact_pat_id"), drMirror("patContact_pat_name_tc"), drMirror("patContact_pat_tel")})
+        'One contact removed; then all allergies removed
+        Assert.True(oOld.processPatContact(dvContact("ZT2", "Father"), "ZT1", "陳大文", "Chan", "91234567", "", STAFF))
+        Assert.True(oOld.updatePatRecord("ZT1", "陳大文", "Chan", "M", "1980/01/02", "A123456(7)", "N", "91234567", "", "", "", STAFF, Nothing, dvAllergy(), KEY))
+        Assert.Equal({1, 0, 0}, {oPat.readPatContact("ZT2").Count, oPat.readPatContact("ZT3").Count, oPat.readPatAllergy("ZT1").Count})
 
         Assert.True(oOld.updatePatRecord("ZT1", "陳大文", "Chan Tai Man", "M", "1980/01/02", "A123456(7)", "N", "91234567", "", "", "", STAFF, dvContact(), dvAllergy("Herb B"), KEY))
         Assert.Equal("Chan Tai Man", oOld.readPatData("ZT1", KEY)(0)("pat_eng_name"))
