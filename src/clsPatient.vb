@@ -718,7 +718,7 @@ Public Class clsPatient
         Try
             dvRecord = readPatContact(sPatID)
             If pdvContact.Count > 0 Then
-                If readPatContact(sPatID).Count = 0 Then
+                If dvRecord.Count = 0 Then
                     For iRow As Integer = 0 To pdvContact.Count - 1
                         If Not dbPat.bExNonQuery(clsSQL.insertContact(sPatID, pdvContact.Item(iRow), ps_staff_name), True, "", "tcma") Then Return False
                         If readPatContact(pdvContact.Item(iRow).Item("patContact_pat_id").ToString, sPatID).Count = 0 Then
