@@ -485,7 +485,6 @@ Public Class clsPatient
                 iAge(1) = 1
                 Return iAge
             End If
-            iAge(0) = iAge(0)
             Return iAge
         Catch ex As Exception
             clsErrorLog.errLog(ex)
@@ -501,8 +500,6 @@ Public Class clsPatient
                 For Each oChar As Char In chars
                     sReturn = sReturn & clsOther.AES_Encrypt(Convert.ToString(oChar), encryptKey) & " "
                 Next
-            Else
-                sReturn = sReturn
             End If
             Return sReturn
         Catch ex As Exception
@@ -514,7 +511,7 @@ Public Class clsPatient
         Try
             Dim sReturn As String = ""
             Dim Array As String()
-            Array = psData.Trim.Split(CChar(" "))
+            Array = psData.Trim.Split(" "c)
 
             For i As Integer = 0 To Array.Length - 1
                 sReturn = sReturn & clsOther.AES_Decrypt(Array(i), encryptKey)
@@ -1034,7 +1031,7 @@ Public Class clsPatient
         Try
             Dim db As New clsDB
             If pbEnableCollect = True Then
-                Dim dt As New DataTable
+                Dim dt As DataTable
                 dt = (New clsDB("SELECT * FROM tcma.patient_collection WHERE pat_id = '" & sqlText(psPatId) & "'")).DataTable()
                 If dt.Rows.Count = 0 Then
                     If Not db.bExNonQuery("INSERT INTO patient_collection (pat_id, pat_consent, location_id, create_by, create_dt, update_by, update_dt) VALUES ('" & sqlText(psPatId) & "', '" & piConsent & "', '" & sqlText(psLocationId) & "','" & sqlText(psSaveStaff) & "', NOW(), '" & sqlText(psSaveStaff) & "', NOW())", True, "", "tcma") Then
