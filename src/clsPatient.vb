@@ -15,11 +15,11 @@ Public Class clsPatient
     Dim clsOther As New clsOther
     Dim sDBType As String = "0"
     Dim msLang As String = "tc"
-    Dim miGuard As String = 0
+    Dim miGuard As Integer = 0
     Dim dtRelation As DataTable
 #Region "Patient List"
-    Public Sub New(ByVal msLang As String, ByVal piGuard As Integer, Optional ByVal psDBType As String = "")
-        Me.msLang = msLang
+    Public Sub New(ByVal psLang As String, ByVal piGuard As Integer, Optional ByVal psDBType As String = "")
+        msLang = psLang
         miGuard = piGuard
         sDBType = psDBType
     End Sub
@@ -319,45 +319,45 @@ Public Class clsPatient
     End Sub
 #End Region
 #Region "Booking List"
-    Public Sub addBookingColumn(ByVal pgrdAllergyItem As DataGridView)
+    Public Sub addBookingColumn(ByVal pgrdBooking As DataGridView)
         Try
             Select Case msLang
                 Case "tc"
-                    clsOther.addColumn(pgrdAllergyItem, "", "pat_id", 0, 0, False, True)
-                    clsOther.addColumn(pgrdAllergyItem, "", "pat_sex", 0, 0, False, True)
-                    clsOther.addColumn(pgrdAllergyItem, "", "pat_dob", 0, 0, False, True)
-                    clsOther.addColumn(pgrdAllergyItem, "", "pat_tel_1", 0, 0, False, True)
-                    clsOther.addColumn(pgrdAllergyItem, "", "pat_tel_2", 0, 0, False, True)
-                    clsOther.addColumn(pgrdAllergyItem, "中文姓名", "pat_chi_name", 0, 0, False, True)
-                    clsOther.addColumn(pgrdAllergyItem, "英文姓名", "pat_eng_name", 0, 0, False, True)
-                    clsOther.addColumn(pgrdAllergyItem, "身分證", "pat_hkid", 0, 0, False, True)
-                    clsOther.addColumn(pgrdAllergyItem, "預約日期", "reg_start_time", 95, 0, True, True, 1, "yyyy/MM/dd")
-                    clsOther.addColumn(pgrdAllergyItem, "開始時間", "reg_start_time", 95, 0, True, True, 1, "HH:mm")
-                    clsOther.addColumn(pgrdAllergyItem, "結束時間", "reg_end_time", 95, 0, True, True, 1, "HH:mm")
+                    clsOther.addColumn(pgrdBooking, "", "pat_id", 0, 0, False, True)
+                    clsOther.addColumn(pgrdBooking, "", "pat_sex", 0, 0, False, True)
+                    clsOther.addColumn(pgrdBooking, "", "pat_dob", 0, 0, False, True)
+                    clsOther.addColumn(pgrdBooking, "", "pat_tel_1", 0, 0, False, True)
+                    clsOther.addColumn(pgrdBooking, "", "pat_tel_2", 0, 0, False, True)
+                    clsOther.addColumn(pgrdBooking, "中文姓名", "pat_chi_name", 0, 0, False, True)
+                    clsOther.addColumn(pgrdBooking, "英文姓名", "pat_eng_name", 0, 0, False, True)
+                    clsOther.addColumn(pgrdBooking, "身分證", "pat_hkid", 0, 0, False, True)
+                    clsOther.addColumn(pgrdBooking, "預約日期", "reg_start_time", 95, 0, True, True, 1, "yyyy/MM/dd")
+                    clsOther.addColumn(pgrdBooking, "開始時間", "reg_start_time", 95, 0, True, True, 1, "HH:mm")
+                    clsOther.addColumn(pgrdBooking, "結束時間", "reg_end_time", 95, 0, True, True, 1, "HH:mm")
                 Case "sc"
-                    clsOther.addColumn(pgrdAllergyItem, "", "pat_id", 0, 0, False, True)
-                    clsOther.addColumn(pgrdAllergyItem, "", "pat_sex", 0, 0, False, True)
-                    clsOther.addColumn(pgrdAllergyItem, "", "pat_dob", 0, 0, False, True)
-                    clsOther.addColumn(pgrdAllergyItem, "", "pat_tel_1", 0, 0, False, True)
-                    clsOther.addColumn(pgrdAllergyItem, "", "pat_tel_2", 0, 0, False, True)
-                    clsOther.addColumn(pgrdAllergyItem, "中文姓名", "pat_chi_name", 0, 0, False, True)
-                    clsOther.addColumn(pgrdAllergyItem, "英文姓名", "pat_eng_name", 0, 0, False, True)
-                    clsOther.addColumn(pgrdAllergyItem, "身分证", "pat_hkid", 0, 0, False, True)
-                    clsOther.addColumn(pgrdAllergyItem, "预约日期", "reg_start_time", 95, 0, True, True, 1, "yyyy/MM/dd")
-                    clsOther.addColumn(pgrdAllergyItem, "开始时间", "reg_start_time", 95, 0, True, True, 1, "HH:mm")
-                    clsOther.addColumn(pgrdAllergyItem, "结束时间", "reg_end_time", 95, 0, True, True, 1, "HH:mm")
+                    clsOther.addColumn(pgrdBooking, "", "pat_id", 0, 0, False, True)
+                    clsOther.addColumn(pgrdBooking, "", "pat_sex", 0, 0, False, True)
+                    clsOther.addColumn(pgrdBooking, "", "pat_dob", 0, 0, False, True)
+                    clsOther.addColumn(pgrdBooking, "", "pat_tel_1", 0, 0, False, True)
+                    clsOther.addColumn(pgrdBooking, "", "pat_tel_2", 0, 0, False, True)
+                    clsOther.addColumn(pgrdBooking, "中文姓名", "pat_chi_name", 0, 0, False, True)
+                    clsOther.addColumn(pgrdBooking, "英文姓名", "pat_eng_name", 0, 0, False, True)
+                    clsOther.addColumn(pgrdBooking, "身分证", "pat_hkid", 0, 0, False, True)
+                    clsOther.addColumn(pgrdBooking, "预约日期", "reg_start_time", 95, 0, True, True, 1, "yyyy/MM/dd")
+                    clsOther.addColumn(pgrdBooking, "开始时间", "reg_start_time", 95, 0, True, True, 1, "HH:mm")
+                    clsOther.addColumn(pgrdBooking, "结束时间", "reg_end_time", 95, 0, True, True, 1, "HH:mm")
                 Case "en"
-                    clsOther.addColumn(pgrdAllergyItem, "", "pat_id", 0, 0, False, True)
-                    clsOther.addColumn(pgrdAllergyItem, "", "pat_sex", 0, 0, False, True)
-                    clsOther.addColumn(pgrdAllergyItem, "", "pat_dob", 0, 0, False, True)
-                    clsOther.addColumn(pgrdAllergyItem, "", "pat_tel_1", 0, 0, False, True)
-                    clsOther.addColumn(pgrdAllergyItem, "", "pat_tel_2", 0, 0, False, True)
-                    clsOther.addColumn(pgrdAllergyItem, "Chi. Name", "pat_chi_name", 0, 0, False, True)
-                    clsOther.addColumn(pgrdAllergyItem, "Eng. Name", "pat_eng_name", 0, 0, False, True)
-                    clsOther.addColumn(pgrdAllergyItem, "Doc. No.", "pat_hkid", 0, 0, False, True)
-                    clsOther.addColumn(pgrdAllergyItem, "Booking Date", "reg_start_time", 95, 0, True, True, 1, "yyyy/MM/dd")
-                    clsOther.addColumn(pgrdAllergyItem, "Start", "reg_start_time", 95, 0, True, True, 1, "HH:mm")
-                    clsOther.addColumn(pgrdAllergyItem, "End", "reg_end_time", 95, 0, True, True, 1, "HH:mm")
+                    clsOther.addColumn(pgrdBooking, "", "pat_id", 0, 0, False, True)
+                    clsOther.addColumn(pgrdBooking, "", "pat_sex", 0, 0, False, True)
+                    clsOther.addColumn(pgrdBooking, "", "pat_dob", 0, 0, False, True)
+                    clsOther.addColumn(pgrdBooking, "", "pat_tel_1", 0, 0, False, True)
+                    clsOther.addColumn(pgrdBooking, "", "pat_tel_2", 0, 0, False, True)
+                    clsOther.addColumn(pgrdBooking, "Chi. Name", "pat_chi_name", 0, 0, False, True)
+                    clsOther.addColumn(pgrdBooking, "Eng. Name", "pat_eng_name", 0, 0, False, True)
+                    clsOther.addColumn(pgrdBooking, "Doc. No.", "pat_hkid", 0, 0, False, True)
+                    clsOther.addColumn(pgrdBooking, "Booking Date", "reg_start_time", 95, 0, True, True, 1, "yyyy/MM/dd")
+                    clsOther.addColumn(pgrdBooking, "Start", "reg_start_time", 95, 0, True, True, 1, "HH:mm")
+                    clsOther.addColumn(pgrdBooking, "End", "reg_end_time", 95, 0, True, True, 1, "HH:mm")
             End Select
 
         Catch ex As Exception
@@ -510,11 +510,11 @@ Public Class clsPatient
     Public Function getDescryptData(ByVal psData As String, ByVal encryptKey As String) As String
         Try
             Dim sReturn As String = ""
-            Dim Array As String()
-            Array = psData.Trim.Split(" "c)
+            Dim arrEncrypted As String()
+            arrEncrypted = psData.Trim.Split(" "c)
 
-            For i As Integer = 0 To Array.Length - 1
-                sReturn = sReturn & clsOther.AES_Decrypt(Array(i), encryptKey)
+            For i As Integer = 0 To arrEncrypted.Length - 1
+                sReturn = sReturn & clsOther.AES_Decrypt(arrEncrypted(i), encryptKey)
             Next
             Return sReturn
 
